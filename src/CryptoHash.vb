@@ -1,0 +1,28 @@
+Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Text
+
+''' <summary>
+''' Cryptographic hash of bytes (SHA-256).
+''' </summary>
+Public Module CryptoHash
+    ''' <summary>Lowercase hexadecimal SHA-256 of the UTF-8 representation of the input.</summary>
+    Public Function Sha256Hex(ByVal input As String) As String
+        ' Nothing hashes the same as an empty string.
+        Dim s As String = If(input, String.Empty)
+        Return Sha256Hex(Encoding.UTF8.GetBytes(s))
+    End Function
+
+    ''' <summary>Return lowercase hexadecimal SHA-256 of the byte array.</summary>
+    Public Function Sha256Hex(ByVal bytes As Byte()) As String
+        ' Convert.ToHexString gives uppercase, so lowering keeps the output as 64 lowercase hex
+        ' characters.
+        Return Convert.ToHexString(SHA256.HashData(bytes)).ToLowerInvariant()
+    End Function
+
+    ''' <summary>Lowercase hexadecimal SHA-256 of the file content (full stream).</summary>
+    Public Function Sha256HexFromFile(ByVal path As String) As String
+        ' The whole file is loaded into memory before hashing.
+        Return Sha256Hex(File.ReadAllBytes(path))
+    End Function
+End Module
