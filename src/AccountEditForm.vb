@@ -382,7 +382,7 @@ Partial Public Class AccountEditForm
         Dim result As New List(Of Game)
         If String.IsNullOrWhiteSpace(detectedGames) Then Return result
 
-        Dim tokens As String() = detectedGames.Split(","c, StringSplitOptions.None)
+        Dim tokens As String() = detectedGames.Split({","c}, StringSplitOptions.None)
         For Each tokenRaw In tokens
             Select Case tokenRaw.Trim().ToUpperInvariant()
                 Case "DMZ"

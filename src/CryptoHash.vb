@@ -15,9 +15,9 @@ Public Module CryptoHash
 
     ''' <summary>Return lowercase hexadecimal SHA-256 of the byte array.</summary>
     Public Function Sha256Hex(ByVal bytes As Byte()) As String
-        ' Convert.ToHexString gives uppercase, so lowering keeps the output as 64 lowercase hex
-        ' characters.
-        Return Convert.ToHexString(SHA256.HashData(bytes)).ToLowerInvariant()
+        ' BitConverter gives uppercase pairs joined by dashes, so dropping the dashes and lowering
+        ' keeps the output as 64 lowercase hex characters.
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(bytes)).Replace("-", "").ToLowerInvariant()
     End Function
 
     ''' <summary>Lowercase hexadecimal SHA-256 of the file content (full stream).</summary>

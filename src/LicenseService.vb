@@ -282,7 +282,7 @@ Public Module LicenseService
     Private Function IsApiConfigured() As Boolean
         ' Requires an https base URL that does not contain the marker text.
         Return ApiBaseUrl.StartsWith("https://", StringComparison.OrdinalIgnoreCase) _
-               AndAlso Not ApiBaseUrl.Contains("REPLACE_WITH_YOUR_WORKER_DOMAIN", StringComparison.OrdinalIgnoreCase)
+               AndAlso ApiBaseUrl.IndexOf("REPLACE_WITH_YOUR_WORKER_DOMAIN", StringComparison.OrdinalIgnoreCase) < 0
     End Function
 
     Public Class LicenseCheckResult

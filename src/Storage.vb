@@ -130,10 +130,13 @@ Public Module Storage
         ' "ABCD-EF23-GH45-JK67", with 32^16 = 2^80 possibilities.
         Dim chars As String = "ABCDEFGHJKLMNPQRSTUVWXYZ23456789"
         Dim result(3) As String
+        ' 256 is a multiple of 32, so a random byte Mod 32 picks every symbol equally often.
+        Dim randomBytes(15) As Byte
+        RandomNumberGenerator.Create().GetBytes(randomBytes)
         For block As Integer = 0 To 3
             Dim sb(3) As Char
             For c As Integer = 0 To 3
-                sb(c) = chars(RandomNumberGenerator.GetInt32(chars.Length))
+                sb(c) = chars(randomBytes(block * 4 + c) Mod chars.Length)
             Next
             result(block) = New String(sb)
         Next
@@ -160,7 +163,7 @@ Public Module Storage
 
     Private Function HashPassword(password As String) As String
         ' SHA-256 of the UTF-8 bytes, as 64 uppercase hex characters.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(password)))
+        Return CryptoHash.Sha256Hex(password).ToUpperInvariant()
     End Function
 
 End Module

@@ -150,7 +150,7 @@ Public Module UpdateService
 
     Private Function IsApiConfigured() As Boolean
         Return ApiBaseUrl.StartsWith("https://", StringComparison.OrdinalIgnoreCase) AndAlso
-               Not ApiBaseUrl.Contains("REPLACE_WITH_YOUR_WORKER_DOMAIN", StringComparison.OrdinalIgnoreCase)
+               ApiBaseUrl.IndexOf("REPLACE_WITH_YOUR_WORKER_DOMAIN", StringComparison.OrdinalIgnoreCase) < 0
     End Function
 
 End Module

@@ -24,12 +24,6 @@ Friend Module Program
             ' SetCompatibleTextRenderingDefault throws.
             Application.EnableVisualStyles()
             Application.SetCompatibleTextRenderingDefault(False)
-            Try
-                ' A failure to set the DPI mode is ignored, and startup continues with the default
-                ' mode.
-                Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
-            Catch
-            End Try
 
             Try
                 ' The theme is set before the login form exists so that the first window opened is

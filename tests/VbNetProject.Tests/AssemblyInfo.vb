@@ -1,0 +1,1 @@
+<Assembly: Apartment(Threading.ApartmentState.STA)>
