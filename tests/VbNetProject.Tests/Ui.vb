@@ -93,6 +93,20 @@ Public Module Ui
         Return hit
     End Function
 
+    ''' <summary>A menu item of the form's main menu, at any depth, by its text.</summary>
+    Public Function MenuItem(form As Form, text As String) As ToolStripMenuItem
+        Dim search As Func(Of ToolStripItemCollection, ToolStripMenuItem) =
+            Function(items)
+                For Each item In items.OfType(Of ToolStripMenuItem)()
+                    If item.Text = text Then Return item
+                    Dim inner = search(item.DropDownItems)
+                    If inner IsNot Nothing Then Return inner
+                Next
+                Return Nothing
+            End Function
+        Return search(form.MainMenuStrip.Items)
+    End Function
+
     ''' <summary>Reads a private field of a form, such as one of its text boxes.</summary>
     Public Function Field(Of T)(owner As Object, name As String) As T
         Dim info = owner.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)

@@ -1,0 +1,74 @@
+Imports System.IO
+
+''' <summary>Job 20: Check for updates against the update server's stand-in.</summary>
+Public Class UpdateTests
+    Inherits UiTest
+
+    Private Shared Function NextVersion() As String
+        Dim current = Version.Parse(UpdateService.GetCurrentVersion())
+        Return $"{current.Major}.{current.Minor}.{current.Build + 1}"
+    End Function
+
+    Private Shared Function DownloadPath(version As String) As String
+        Return Path.Combine(Path.GetTempPath(), "ShadowBanTracker", "updates", $"ShadowBanTracker-{version.Replace("."c, "_"c)}.exe")
+    End Function
+
+    ''' <summary>Clicks the menu item and runs the window until the steps are done and it closes or settles.</summary>
+    Private Shared Sub CheckFromMenu(menuText As String, Optional untilClosed As Boolean = False)
+        Using main As New MainForm()
+            main.Show()
+            Ui.MenuItem(main, menuText).PerformClick()
+            Assert.That(Ui.WaitUntil(Function() Ui.Pending = 0 AndAlso (Not untilClosed OrElse Not main.Visible)), [Is].True)
+            Ui.WaitUntil(Function() Application.OpenForms.Count = 1 OrElse untilClosed, 2)
+        End Using
+    End Sub
+
+    ''' <summary>A managed program, as Mono launches one, that leaves a file to show it ran.</summary>
+    Private Shared Function BuildInstaller(marker As String) As Byte()
+        Dim exe = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".exe")
+        Dim options As New CodeDom.Compiler.CompilerParameters() With {.GenerateExecutable = True, .OutputAssembly = exe}
+        Dim built = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(options,
+            "class Installer { static void Main() { System.IO.File.WriteAllText(@""" & marker & """, ""ran""); } }")
+        Assert.That(built.Errors.HasErrors, [Is].False)
+        Return File.ReadAllBytes(exe)
+    End Function
+
+    <Test>
+    Public Sub NewerVersionIsDownloadedVerifiedAndLaunchedThenTheAppExits()
+        Dim marker = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ran")
+        Dim installer = BuildInstaller(marker)
+        Dim version = NextVersion()
+        StandIn.SetRelease(version, installer)
+        If File.Exists(DownloadPath(version)) Then File.Delete(DownloadPath(version))
+        Ui.Click("Update available", "Yes")
+        Ui.Click("Update", "OK")
+        CheckFromMenu("Check for updates...", untilClosed:=True)
+
+        Assert.That(File.ReadAllBytes(DownloadPath(version)), [Is].EqualTo(installer))
+        Assert.That(Ui.WaitUntil(Function() File.Exists(marker)), [Is].True, "installer launched")
+        Assert.That(Storage.Load().LastUpdateCheckUtc, [Is].GreaterThan(Date.UtcNow.AddMinutes(-1)))
+    End Sub
+
+    <Test>
+    Public Sub InstallerChangedAfterTheCheckFailsItsHashAndIsDeleted()
+        Dim version = NextVersion()
+        StandIn.SetRelease(version, {1, 2, 3})
+        Ui.OnWindow("Update available", Sub(f)
+                                            File.WriteAllBytes(Path.Combine(StandIn.Folder, "test-installer.bin"), {9, 9, 9})
+                                            Ui.Find(Of Button)(f, "Yes").PerformClick()
+                                        End Sub)
+        Ui.Click("Update error", "OK")
+        CheckFromMenu("Check for updates...")
+
+        Assert.That(File.Exists(DownloadPath(version)), [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub SameVersionIsAlreadyTheLatest()
+        StandIn.SetRelease(UpdateService.GetCurrentVersion(), {1})
+        Dim update = UpdateService.CheckForUpdate("stable", UpdateService.GetCurrentVersion())
+        Assert.That(update.UpdateAvailable, [Is].False)
+        Ui.Click("Updates", "OK")
+        CheckFromMenu("Check for updates...")
+    End Sub
+End Class
