@@ -848,9 +848,9 @@ Public Class MainForm
             lines.Add($"{displayName} {gameName} {b.TimeRemainingText}")
         Next
         Dim tooltip As String = String.Join(vbCrLf, lines)
-        ' NotifyIcon.Text accepts at most 127 characters and throws beyond that. 124 characters
-        ' plus "..." is exactly 127.
-        If tooltip.Length > 127 Then tooltip = tooltip.Substring(0, 124) & "..."
+        ' On .NET Framework NotifyIcon.Text accepts at most 63 characters and throws beyond that.
+        ' 60 characters plus "..." is exactly 63.
+        If tooltip.Length > 63 Then tooltip = tooltip.Substring(0, 60) & "..."
         TrayIcon.Text = tooltip
     End Sub
 

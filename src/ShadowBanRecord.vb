@@ -42,9 +42,9 @@ Public Class ShadowBanRecord
 
     Public ReadOnly Property IsActive As Boolean
         Get
-            ' Compared against UtcNow, so StartDate should be UTC. A local time shifts the end
-            ' by the UTC offset.
-            Return Date.UtcNow < EndDate
+            ' Compared in UTC. The forms record local start times, and ToUniversalTime converts
+            ' them (and leaves a UTC end as it is), so a ban ends five days after its start.
+            Return Date.UtcNow < EndDate.ToUniversalTime()
         End Get
     End Property
 
@@ -52,7 +52,7 @@ Public Class ShadowBanRecord
         Get
             If Not IsActive Then Return "Completed"
 
-            Dim remaining = EndDate.Subtract(Date.UtcNow)
+            Dim remaining = EndDate.ToUniversalTime().Subtract(Date.UtcNow)
             If remaining.TotalHours < 1 Then
                 ' Ceiling keeps an active record from showing "0 min". For example, 30.2
                 ' minutes shows "31 min left".

@@ -24,6 +24,14 @@ Public Module Ui
         OnWindow(title, Sub(f) Find(Of Button)(f, buttonText).PerformClick())
     End Sub
 
+    ''' <summary>Answers the open or save file dialog with this title with a full path.</summary>
+    Public Sub ChooseFile(title As String, path As String)
+        OnWindow(title, Sub(f)
+                            All(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+                            All(Of Button)(f).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+                        End Sub)
+    End Sub
+
     Public ReadOnly Property Pending As Integer
         Get
             Return Steps.Count
@@ -150,6 +158,21 @@ Public MustInherit Class UiTest
         Ui.ClearData()
         UiTheme.SetTheme(UiTheme.AppTheme.Light)
     End Sub
+
+    ''' <summary>Saves the data and shows the main window on it, as Program does after the gate.</summary>
+    Protected Shared Function OpenMain(data As TrackerData) As MainForm
+        Storage.Save(data)
+        Dim main As New MainForm()
+        main.Show()
+        Return main
+    End Function
+
+    ''' <summary>A saved account with all four credentials.</summary>
+    Protected Shared Function NewAccount(displayName As String, Optional platform As Platform = Platform.Steam) As Account
+        Return New Account(platform, displayName.ToLowerInvariant() & "@example.com", displayName) With {
+            .PlatformPassword = displayName & "-pass", .ActivisionEmail = displayName.ToLowerInvariant() & "@atvi.example",
+            .ActivisionPassword = displayName & "-atvi"}
+    End Function
 
     <TearDown>
     Public Sub CheckSteps()
