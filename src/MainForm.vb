@@ -949,7 +949,17 @@ Public Class MainForm
                 Dim csvPath As String = dlg.FileName
                 Dim picturesFolder As String = IO.Path.Combine(IO.Path.GetDirectoryName(csvPath), IO.Path.GetFileNameWithoutExtension(csvPath) & "_pictures")
                 Dim localAvatarsFolder As String = IO.Path.Combine(Storage.GetAppDataFolder(), "avatars")
-                Dim lines = IO.File.ReadAllLines(csvPath, System.Text.Encoding.UTF8)
+                ' The export quotes values that hold line breaks (such as multi-line notes), so a
+                ' row goes on over the next line while its quotes are unbalanced.
+                Dim rows As New List(Of String)
+                For Each physicalLine In IO.File.ReadAllLines(csvPath, System.Text.Encoding.UTF8)
+                    If rows.Count > 0 AndAlso rows(rows.Count - 1).Count(Function(ch) ch = """"c) Mod 2 = 1 Then
+                        rows(rows.Count - 1) &= vbCrLf & physicalLine
+                    Else
+                        rows.Add(physicalLine)
+                    End If
+                Next
+                Dim lines = rows.ToArray()
                 ' The first line is the header, so fewer than two lines means there are no data
                 ' rows.
                 If lines.Length < 2 Then

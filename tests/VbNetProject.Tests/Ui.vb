@@ -11,6 +11,8 @@ Public Module Ui
     Private WithEvents StepTimer As New Timer With {.Interval = 50}
     Private LastProgress As Date
     Public ReadOnly Property Unanswered As New List(Of String)
+    ''' <summary>The text of each window that Click answered, in order.</summary>
+    Public ReadOnly Property Messages As New List(Of String)
 
     ''' <summary>Queues an action for the next window titled <paramref name="title"/>.</summary>
     Public Sub OnWindow(title As String, act As Action(Of Form))
@@ -21,7 +23,12 @@ Public Module Ui
 
     ''' <summary>Queues a click on the button with this text in the window with this title.</summary>
     Public Sub Click(title As String, buttonText As String)
-        OnWindow(title, Sub(f) Find(Of Button)(f, buttonText).PerformClick())
+        OnWindow(title, Sub(f)
+                            ' Mono's message box draws its text, which it keeps in a private field.
+                            Dim text = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                            Messages.Add(If(text IsNot Nothing, CStr(text.GetValue(f)), String.Join(" ", All(Of Label)(f).Select(Function(l) l.Text))))
+                            Find(Of Button)(f, buttonText).PerformClick()
+                        End Sub)
     End Sub
 
     ''' <summary>Answers the open or save file dialog with this title with a full path.</summary>
@@ -77,9 +84,20 @@ Public Module Ui
         Return True
     End Function
 
+    ''' <summary>
+    ''' Application.Exit leaves a quit message that would end the next modal loop of the tests: a
+    ''' throwaway modal window takes it.
+    ''' </summary>
+    Public Sub TakeQuitMessage()
+        Using f As New Form With {.ShowInTaskbar = False, .Text = "quit"}
+            f.ShowDialog()
+        End Using
+    End Sub
+
     Public Sub Reset()
         Steps.Clear()
         Unanswered.Clear()
+        Messages.Clear()
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
             f.Close()
         Next

@@ -43,6 +43,7 @@ Public Class UpdateTests
         Ui.Click("Update available", "Yes")
         Ui.Click("Update", "OK")
         CheckFromMenu("Check for updates...", untilClosed:=True)
+        Ui.TakeQuitMessage()
 
         Assert.That(File.ReadAllBytes(DownloadPath(version)), [Is].EqualTo(installer))
         Assert.That(Ui.WaitUntil(Function() File.Exists(marker)), [Is].True, "installer launched")
