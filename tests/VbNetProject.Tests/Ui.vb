@@ -10,6 +10,8 @@ Public Module Ui
     Private ReadOnly Steps As New Queue(Of KeyValuePair(Of String, Action(Of Form)))
     Private WithEvents StepTimer As New Timer With {.Interval = 50}
     Private LastProgress As Date
+    Private Candidate As Form
+    Private CandidateSince As Date
     Public ReadOnly Property Unanswered As New List(Of String)
     ''' <summary>The text of each window that Click answered, in order.</summary>
     Public ReadOnly Property Messages As New List(Of String)
@@ -50,6 +52,13 @@ Public Module Ui
         If Steps.Count > 0 Then
             Dim target = open.LastOrDefault(Function(f) f.Text = Steps.Peek().Key)
             If target IsNot Nothing Then
+                ' A window is answered once it has been up a moment, when its modal loop runs.
+                If target IsNot Candidate Then
+                    Candidate = target
+                    CandidateSince = Date.UtcNow
+                End If
+                If (Date.UtcNow - CandidateSince).TotalMilliseconds < 150 Then Return
+                Candidate = Nothing
                 Dim [step] = Steps.Dequeue()
                 LastProgress = Date.UtcNow
                 ' Posted, so this tick ends first and the next ticks can answer the windows the
@@ -85,11 +94,13 @@ Public Module Ui
     End Function
 
     ''' <summary>
-    ''' Application.Exit leaves a quit message that would end the next modal loop of the tests: a
-    ''' throwaway modal window takes it.
+    ''' Application.Exit may leave a quit message that would end the next modal loop of the tests: a
+    ''' throwaway modal window takes it, or closes itself when there is none.
     ''' </summary>
     Public Sub TakeQuitMessage()
-        Using f As New Form With {.ShowInTaskbar = False, .Text = "quit"}
+        Using f As New Form With {.ShowInTaskbar = False, .Text = "quit"}, closer As New Timer With {.Interval = 300}
+            AddHandler closer.Tick, Sub() f.Close()
+            closer.Start()
             f.ShowDialog()
         End Using
     End Sub
