@@ -17,6 +17,16 @@ Public Class FetchInfoTests
         Ui.Find(Of Button)(f, "Fetch info").PerformClick()
     End Sub
 
+    Private Shared Function OpenEditor(setup As (TrackerData, Account)) As DialogResult
+        Using form As New AccountEditForm(setup.Item2, setup.Item1)
+            Return form.ShowDialog()
+        End Using
+    End Function
+
+    Private Shared Function StatusReads() As Integer
+        Return IO.File.ReadAllLines(IO.Path.Combine(StandIn.Folder, "server.log")).Count(Function(l) l.StartsWith("GET support.activision.com"))
+    End Function
+
     Private Shared Function ActiveGames(accountId As Guid) As String
         Return String.Join(",", Storage.Load().ShadowBanRecords.Where(Function(r) r.AccountId = accountId AndAlso r.IsActive).Select(Function(r) r.Game.ToString()))
     End Function
@@ -34,9 +44,7 @@ Public Class FetchInfoTests
         Ui.OnWindow("Edit account", Sub(f) FetchAs(f, "clean@example.com", "Clean#Pass1"))
         Ui.Click("Shadow ban cleared", "OK")
         Ui.Click("Edit account", "Save")
-        Using form As New AccountEditForm(acc, setup.Item1)
-            Assert.That(form.ShowDialog(), [Is].EqualTo(DialogResult.OK))
-        End Using
+        Assert.That(OpenEditor(setup), [Is].EqualTo(DialogResult.OK))
 
         Assert.That(afterFirst, [Is].EqualTo("MW3,BO6"))
         Assert.That(ActiveGames(acc.Id), [Is].Empty)
@@ -54,11 +62,25 @@ Public Class FetchInfoTests
                                            End Sub)
         Ui.Click("Shadow ban update", "OK")
         Ui.Click("Edit account", "Cancel")
-        Using form As New AccountEditForm(setup.Item2, setup.Item1)
-            form.ShowDialog()
-        End Using
+        OpenEditor(setup)
 
         Assert.That(ActiveGames(setup.Item2.Id), [Is].EqualTo("BO7"))
+    End Sub
+
+    <Test>
+    Public Sub UnconfirmedStatusLeavesBansAndOffersRetry()
+        Dim setup = SavedAccount()
+        setup.Item1.ShadowBanRecords.Add(New ShadowBanRecord(setup.Item2.Id, Game.DMZ, Date.Now))
+        Storage.Save(setup.Item1)
+        Dim readsBefore = StatusReads()
+        Ui.OnWindow("Edit account", Sub(f) FetchAs(f, "review@example.com", "Review#Pass5"))
+        Ui.Click("Shadow ban status not confirmed", "Yes")
+        Ui.Click("Shadow ban status not confirmed", "No")
+        Ui.Click("Edit account", "Cancel")
+        OpenEditor(setup)
+
+        Assert.That(ActiveGames(setup.Item2.Id), [Is].EqualTo("DMZ"))
+        Assert.That(StatusReads() - readsBefore, [Is].EqualTo(2), "the fetch and its retry")
     End Sub
 
     <Test>

@@ -14,10 +14,10 @@ Public Class UpdateTests
     End Function
 
     ''' <summary>Clicks the menu item and runs the window until the steps are done and it closes or settles.</summary>
-    Private Shared Sub CheckFromMenu(menuText As String, Optional untilClosed As Boolean = False)
+    Private Shared Sub CheckFromMenu(topMenu As String, Optional untilClosed As Boolean = False)
         Using main As New MainForm()
             main.Show()
-            Ui.MenuItem(main, menuText).PerformClick()
+            Ui.MenuItem(main, topMenu).DropDownItems.OfType(Of ToolStripMenuItem).First(Function(i) i.Text = "Check for updates...").PerformClick()
             Assert.That(Ui.WaitUntil(Function() Ui.Pending = 0 AndAlso (Not untilClosed OrElse Not main.Visible)), [Is].True)
             Ui.WaitUntil(Function() Application.OpenForms.Count = 1 OrElse untilClosed, 2)
         End Using
@@ -42,7 +42,7 @@ Public Class UpdateTests
         If File.Exists(DownloadPath(version)) Then File.Delete(DownloadPath(version))
         Ui.Click("Update available", "Yes")
         Ui.Click("Update", "OK")
-        CheckFromMenu("Check for updates...", untilClosed:=True)
+        CheckFromMenu("Help", untilClosed:=True)
         Ui.TakeQuitMessage()
 
         Assert.That(File.ReadAllBytes(DownloadPath(version)), [Is].EqualTo(installer))
@@ -59,9 +59,22 @@ Public Class UpdateTests
                                             Ui.Find(Of Button)(f, "Yes").PerformClick()
                                         End Sub)
         Ui.Click("Update error", "OK")
-        CheckFromMenu("Check for updates...")
+        CheckFromMenu("Settings")
 
         Assert.That(File.Exists(DownloadPath(version)), [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub StartupCheckRunsOnceAfterTheWindowShows()
+        StandIn.SetRelease(NextVersion(), {1})
+        UpdateService.StartupCheckRequested = True
+        Ui.Click("Update available", "No")
+        Using main As New MainForm()
+            main.Show()
+            Assert.That(Ui.WaitUntil(Function() Ui.Pending = 0), [Is].True)
+        End Using
+        Assert.That(UpdateService.StartupCheckRequested, [Is].False)
+        Assert.That(Storage.Load().LastUpdateCheckUtc, [Is].GreaterThan(Date.UtcNow.AddMinutes(-1)))
     End Sub
 
     <Test>
@@ -70,6 +83,6 @@ Public Class UpdateTests
         Dim update = UpdateService.CheckForUpdate("stable", UpdateService.GetCurrentVersion())
         Assert.That(update.UpdateAvailable, [Is].False)
         Ui.Click("Updates", "OK")
-        CheckFromMenu("Check for updates...")
+        CheckFromMenu("Settings")
     End Sub
 End Class
