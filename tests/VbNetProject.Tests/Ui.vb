@@ -208,7 +208,7 @@ Public MustInherit Class UiTest
         Dim pending = Ui.Pending
         Dim unanswered = String.Join("; ", Ui.Unanswered)
         Ui.Reset()
-        Assert.That(unanswered, [Is].Empty, "windows no step answered")
+        Assert.That(unanswered, [Is].Empty, "windows no step answered, or steps that failed")
         Assert.That(pending, [Is].EqualTo(0), "steps never reached")
     End Sub
 End Class
