@@ -32,6 +32,25 @@ Public Class LicenceTests
     End Sub
 
     <Test>
+    Public Sub ServerNotAnsweringGivesNoOfflineGraceToAKeyNeverValidated()
+        Storage.Save(New TrackerData With {.LicenseKey = "OLD-KEY", .LicenseDeviceHash = "device"})
+        Dim pid = IO.File.ReadAllText(Path.Combine(StandIn.Folder, "pid")).Trim()
+        Ui.Click("License invalid", "No")
+        Ui.Click("License invalid", "OK")
+        ' A paused server takes the connection but never answers, so the request times out.
+        Process.Start("kill", "-STOP " & pid).WaitForExit()
+        Try
+            Assert.That(LicenseService.EnsureLicensedOrPrompt(Storage.Load()), [Is].False)
+        Finally
+            Process.Start("kill", "-CONT " & pid).WaitForExit()
+        End Try
+        Assert.That(Ui.Messages, [Is].EqualTo({
+            "Saved license is not valid on this device (network_error)." & vbCrLf & vbCrLf & "Do you want to enter a different license key now?",
+            "License validation failed: network_error"}))
+        Assert.That(Storage.Load().LicenseStatus, [Is].EqualTo("unknown"))
+    End Sub
+
+    <Test>
     Public Sub ManageLicenseAndDeactivateEndInRefusalsAndChangeNothing()
         Storage.Save(New TrackerData With {.LicenseKey = "OLD-KEY", .LicenseDeviceHash = "device", .LicenseStatus = "active"})
         Dim dataFile = Path.Combine(Storage.GetAppDataFolder(), "tracker-data.json")
