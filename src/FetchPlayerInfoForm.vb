@@ -98,12 +98,9 @@ Public Class FetchPlayerInfoForm
             Dim signIn As HttpResponseMessage = Http.PostAsync(SignInBaseUrl & "/activision/login", json).GetAwaiter().GetResult()
             If Not signIn.IsSuccessStatusCode Then Return Nothing
 
-            Dim token As String = Nothing
+            Dim token As String
             Using doc = JsonDocument.Parse(signIn.Content.ReadAsStringAsync().GetAwaiter().GetResult())
-                Dim tokenElement As JsonElement
-                If doc.RootElement.TryGetProperty("ssoToken", tokenElement) AndAlso tokenElement.ValueKind = JsonValueKind.String Then
-                    token = tokenElement.GetString()
-                End If
+                token = ReadString(doc.RootElement, "ssoToken")
             End Using
             If String.IsNullOrEmpty(token) Then Return Nothing
 
@@ -130,9 +127,7 @@ Public Class FetchPlayerInfoForm
                 Dim bans As JsonElement
                 If root.ValueKind <> JsonValueKind.Object OrElse Not root.TryGetProperty("bans", bans) OrElse bans.ValueKind <> JsonValueKind.Array Then Return
 
-                Dim idElement As JsonElement
-                Dim atviId As String = ""
-                If root.TryGetProperty("atviId", idElement) AndAlso idElement.ValueKind = JsonValueKind.String Then atviId = idElement.GetString()
+                Dim atviId As String = ReadString(root, "atviId")
 
                 Dim confirmed As Boolean = True
                 Dim banned As Boolean = False
