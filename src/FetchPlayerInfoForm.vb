@@ -82,7 +82,13 @@ Public Class FetchPlayerInfoForm
 
         If statusJson IsNot Nothing Then ApplyStatus(statusJson)
         LabelStatus.Text = If(FetchSucceeded, "Fetch complete.", "Fetch failed.")
-        If AutoCloseWhenDone Then Close()
+        If Not AutoCloseWhenDone Then Return
+        Close()
+        ' Under Mono with a window manager, Close() is ignored while the modal owner is the active
+        ' form; once this window has been activated, it closes.
+        If WindowClosed Then Return
+        AddHandler Activated, Sub(s, ev) Close()
+        Activate()
     End Sub
 
     ''' <summary>

@@ -347,6 +347,8 @@ Public Class MainForm
         Using form As New ShadowBanStatusForm(TrackerData)
             form.ShowDialog()
         End Using
+        RefreshAccountList()
+        RefreshBanSummary()
     End Sub
 
     Private Sub OnCopyUsername(sender As Object, e As EventArgs)
@@ -803,6 +805,7 @@ Public Class MainForm
             popup.ForeColor = titleColor
             popup.AcceptButton = btnNo
             popup.CancelButton = btnNo
+            popup.ActiveControl = btnNo
             Return popup.ShowDialog(Me)
         End Using
     End Function
@@ -1101,6 +1104,7 @@ Public Class MainForm
         Dim data = Storage.Load()
         If LicenseService.PromptAndActivateLicense(data) Then
             Me.TrackerData = data
+            RefreshAccountList()
             MessageBox.Show("License activated successfully.", "License", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
     End Sub
@@ -1119,6 +1123,7 @@ Public Class MainForm
         data.LicenseLastValidatedUtc = DateTime.MinValue
         Storage.Save(data)
         Me.TrackerData = data
+        RefreshAccountList()
         MessageBox.Show("This device was deactivated for your license. Saved key was cleared, and you can enter a different key when prompted.", "License", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
@@ -1189,6 +1194,7 @@ Public Class MainForm
         data.LastUpdateCheckUtc = DateTime.UtcNow
         Storage.Save(data)
         Me.TrackerData = data
+        RefreshAccountList()
 
         If info Is Nothing Then
             If isManual Then

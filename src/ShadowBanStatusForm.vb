@@ -145,7 +145,7 @@ Partial Public Class ShadowBanStatusForm
         End If
 
         ' Mark as cleared by ending the ban now.
-        rec.EndDate = DateTime.UtcNow.AddSeconds(-5)
+        rec.EndDate = DateTime.Now.AddSeconds(-5)
 
         Dim noteText = "Manually marked as cleared (" & DateTime.Now.ToString("dd/MM HH:mm") & ")"
         ' Existing notes are kept, and the new note is joined with " | ".

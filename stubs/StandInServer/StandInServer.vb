@@ -7,6 +7,9 @@
 '   sign-in accepts only the accounts in activision-accounts.json, and the status is read from
 '   that file.
 ' Usage: mono StandInServer.exe DATA_FOLDER, where the folder holds server.pfx and the two files.
+' Started without arguments, it stands in for the update's installer, which the update server
+' serves a copy of: it installs nothing, writes a line saying so to a file beside itself, named
+' as itself with ".log" added, and ends.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -42,6 +45,10 @@ Module StandInServer
     End Class
 
     Sub Main(args As String())
+        If args.Length = 0 Then
+            File.WriteAllText(Reflection.Assembly.GetEntryAssembly().Location & ".log", "Shadow Ban Tracker installer (stand-in): nothing installed" & vbLf)
+            Return
+        End If
         DataFolder = Path.GetFullPath(args(0))
         Certificate = New X509Certificate2(Path.Combine(DataFolder, "server.pfx"), "")
         Dim listener As New TcpListener(IPAddress.Loopback, 443)

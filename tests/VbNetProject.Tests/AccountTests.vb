@@ -111,7 +111,7 @@ Public Class AccountTests
     <Test>
     Public Sub EditAsksForSelectionThenSavesChangesFromDoubleClick()
         Dim acc = NewAccount("Before")
-        Using main = OpenMain(New TrackerData With {.Accounts = New List(Of Account) From {acc}})
+        Using main = OpenMainAfterStart(New TrackerData With {.Accounts = New List(Of Account) From {acc}})
             Dim list = Ui.Field(Of ListView)(main, "ListAccounts")
             Ui.Click("Edit", "OK")
             Ui.Find(Of Button)(main, "Edit account").PerformClick()
@@ -137,7 +137,7 @@ Public Class AccountTests
         data.ShadowBanRecords.Add(New ShadowBanRecord(gone.Id, Game.DMZ, Date.Now.AddDays(-9)))
         data.ShadowBanRecords.Add(New ShadowBanRecord(gone.Id, Game.BO6, Date.Now))
         data.ShadowBanRecords.Add(New ShadowBanRecord(kept.Id, Game.BO6, Date.Now))
-        Using main = OpenMain(data)
+        Using main = OpenMainAfterStart(data)
             Dim list = Ui.Field(Of ListView)(main, "ListAccounts")
             list.Items(0).Selected = True
             Ui.Click("Confirm", "No")

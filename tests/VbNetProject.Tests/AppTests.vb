@@ -72,7 +72,7 @@ Public Class AppTests
             Ui.Invoke(tray, "OnDoubleClick", EventArgs.Empty)
             Assert.That(main.Visible, [Is].True)
 
-            Ui.Click("Confirm exit", "No")
+            Ui.OnWindow("Confirm exit", Sub(f) Ui.Invoke(f, "ProcessDialogKey", Keys.Enter))
             trayItem("Exit").PerformClick()
             Assert.That(tray.Visible, [Is].True)
             Ui.Click("Confirm exit", "Yes")

@@ -44,6 +44,7 @@ Public Class BanTests
         data.ShadowBanRecords.Add(New ShadowBanRecord(acc.Id, Game.BO7, Date.Now.AddDays(-9)))
         Dim rows = Function(f As Form, list As String) Ui.Field(Of ListView)(f, list).Items.Cast(Of ListViewItem)().
                                                           Select(Function(i) i.SubItems(1).Text & " " & i.SubItems(4).Text).ToList()
+        Dim endShown As String = Nothing
         Using main = OpenMain(data)
             Ui.OnWindow("Shadow ban status", Sub(f)
                                                  Assert.That(rows(f, "ListActive"), [Is].EqualTo({"MW3 3d 23h left"}))
@@ -60,14 +61,18 @@ Public Class BanTests
             Ui.OnWindow("Shadow ban status", Sub(f)
                                                  Assert.That(rows(f, "ListActive"), [Is].Empty)
                                                  Assert.That(rows(f, "ListRecent"), [Is].EqualTo({"MW3 Completed", "DMZ Completed"}))
+                                                 endShown = Ui.Field(Of ListView)(f, "ListRecent").Items(0).SubItems(3).Text
                                                  Ui.Find(Of Button)(f, "Close").PerformClick()
                                              End Sub)
             Ui.Find(Of Button)(main, "View ban status").PerformClick()
+            Assert.That(Ui.All(Of Label)(Ui.Field(Of Panel)(main, "PanelBans")).Single().Text, [Is].EqualTo("No active shadow bans."))
+            Assert.That(Ui.Field(Of ListView)(main, "ListAccounts").Items(0).ToolTipText, Does.EndWith("Status: Clean"))
         End Using
 
         Assert.That(Ui.Messages(1), Does.Contain("Player: ListedPlayer (Steam)"))
         Dim cleared = Storage.Load().ShadowBanRecords.Single(Function(r) r.Game = Game.MW3)
         Assert.That(cleared.IsActive, [Is].False)
         Assert.That(cleared.Notes, Does.StartWith("Manually marked as cleared ("))
+        Assert.That(endShown, [Is].EqualTo(Date.Now.ToString("dd/MM HH:mm")).Or.EqualTo(Date.Now.AddMinutes(-1).ToString("dd/MM HH:mm")))
     End Sub
 End Class

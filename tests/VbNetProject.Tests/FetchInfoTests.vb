@@ -1,6 +1,14 @@
-''' <summary>Job 9: Fetch info against the Activision stand-in (stubs/StandInServer).</summary>
+''' <summary>
+''' Job 9: Fetch info against the Activision stand-in (stubs/StandInServer), with a window manager
+''' running, as on a desktop, where the fetch window has to close itself over the account dialog.
+''' </summary>
 Public Class FetchInfoTests
     Inherits UiTest
+
+    <SetUp>
+    Public Sub UseWindowManager()
+        StartWindowManager()
+    End Sub
 
     Private Shared Function SavedAccount() As (TrackerData, Account)
         Dim data As New TrackerData()

@@ -8,14 +8,8 @@ Public Class GrabLevelTests
 
     <Test>
     Public Sub DragOverDrawnLevelReadsItAndAcceptFillsTheLevelBox()
-        Dim windowManager = Process.Start("openbox")
-        Threading.Thread.Sleep(1000)
-        Try
-            GrabFromScreen()
-        Finally
-            windowManager.Kill()
-            windowManager.WaitForExit()
-        End Try
+        StartWindowManager()
+        GrabFromScreen()
     End Sub
 
     Private Shared Sub GrabFromScreen()

@@ -196,6 +196,19 @@ Public MustInherit Class UiTest
         Return main
     End Function
 
+    ''' <summary>
+    ''' Opens the main window as Program.Main does after the licence gate, with the start-up update
+    ''' check answered No.
+    ''' </summary>
+    Protected Shared Function OpenMainAfterStart(data As TrackerData) As MainForm
+        StandIn.SetRelease("99.0.0", {1})
+        UpdateService.StartupCheckRequested = True
+        Ui.Click("Update available", "No")
+        Dim main = OpenMain(data)
+        Assert.That(Ui.WaitUntil(Function() Ui.Pending = 0), [Is].True)
+        Return main
+    End Function
+
     ''' <summary>A saved account with all four credentials.</summary>
     Protected Shared Function NewAccount(displayName As String, Optional platform As Platform = Platform.Steam) As Account
         Return New Account(platform, displayName.ToLowerInvariant() & "@example.com", displayName) With {
@@ -203,11 +216,24 @@ Public MustInherit Class UiTest
             .ActivisionPassword = displayName & "-atvi"}
     End Function
 
+    Private WindowManager As Process
+
+    ''' <summary>Runs a window manager (Debian's openbox) on the display until the test ends, as on a desktop.</summary>
+    Protected Sub StartWindowManager()
+        WindowManager = Process.Start("openbox")
+        Threading.Thread.Sleep(1000)
+    End Sub
+
     <TearDown>
     Public Sub CheckSteps()
         Dim pending = Ui.Pending
         Dim unanswered = String.Join("; ", Ui.Unanswered)
         Ui.Reset()
+        If WindowManager IsNot Nothing Then
+            WindowManager.Kill()
+            WindowManager.WaitForExit()
+            WindowManager = Nothing
+        End If
         Assert.That(unanswered, [Is].Empty, "windows no step answered, or steps that failed")
         Assert.That(pending, [Is].EqualTo(0), "steps never reached")
     End Sub

@@ -23,23 +23,15 @@ Public Class UpdateTests
         End Using
     End Sub
 
-    ''' <summary>A managed program, as Mono launches one, that leaves a file to show it ran.</summary>
-    Private Shared Function BuildInstaller(marker As String) As Byte()
-        Dim exe = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".exe")
-        Dim options As New CodeDom.Compiler.CompilerParameters() With {.GenerateExecutable = True, .OutputAssembly = exe}
-        Dim built = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(options,
-            "class Installer { static void Main() { System.IO.File.WriteAllText(@""" & marker & """, ""ran""); } }")
-        Assert.That(built.Errors.HasErrors, [Is].False)
-        Return File.ReadAllBytes(exe)
-    End Function
-
     <Test>
     Public Sub NewerVersionIsDownloadedVerifiedAndLaunchedThenTheAppExits()
-        Dim marker = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ran")
-        Dim installer = BuildInstaller(marker)
+        ' The installer that the stand-in ships leaves a file named as itself with ".log" added.
+        Dim installer = File.ReadAllBytes(Path.Combine(StandIn.Folder, "ShadowBanTracker-1.0.1-setup.exe"))
         Dim version = NextVersion()
+        Dim marker = DownloadPath(version) & ".log"
         StandIn.SetRelease(version, installer)
         If File.Exists(DownloadPath(version)) Then File.Delete(DownloadPath(version))
+        If File.Exists(marker) Then File.Delete(marker)
         Ui.Click("Update available", "Yes")
         Ui.Click("Update", "OK")
         CheckFromMenu("Help", untilClosed:=True)
@@ -66,13 +58,7 @@ Public Class UpdateTests
 
     <Test>
     Public Sub StartupCheckRunsOnceAfterTheWindowShows()
-        StandIn.SetRelease(NextVersion(), {1})
-        UpdateService.StartupCheckRequested = True
-        Ui.Click("Update available", "No")
-        Using main As New MainForm()
-            main.Show()
-            Assert.That(Ui.WaitUntil(Function() Ui.Pending = 0), [Is].True)
-        End Using
+        OpenMainAfterStart(New TrackerData()).Dispose()
         Assert.That(UpdateService.StartupCheckRequested, [Is].False)
         Assert.That(Storage.Load().LastUpdateCheckUtc, [Is].GreaterThan(Date.UtcNow.AddMinutes(-1)))
     End Sub
