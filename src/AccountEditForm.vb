@@ -67,6 +67,8 @@ Partial Public Class AccountEditForm
     ''' A missing, blank or unreadable path leaves the picture empty without an error.
     ''' </summary>
     Private Sub LoadProfileImage()
+        ' The picture shown before is replaced below, so its bitmap is freed here.
+        Me.PictureProfile.Image?.Dispose()
         If String.IsNullOrWhiteSpace(Me.SelectedImagePath) OrElse Not File.Exists(Me.SelectedImagePath) Then
             Me.PictureProfile.Image = Nothing
             Return

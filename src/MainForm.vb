@@ -68,11 +68,11 @@ Public Class MainForm
             End If
             If img Is Nothing Then
                 img = New Bitmap(56, 56)
-                Using g As Graphics = Graphics.FromImage(img)
+                Using g As Graphics = Graphics.FromImage(img), letterFont As New Font("Segoe UI", 20)
                     g.Clear(Color.LightGray)
                     ' An empty display name shows "?" on the placeholder.
                     Dim letter As String = If(Not String.IsNullOrEmpty(acc.DisplayName), acc.DisplayName.Substring(0, 1).ToUpperInvariant(), "?")
-                    g.DrawString(letter, New Font("Segoe UI", 20), Brushes.DarkGray, 14, 10)
+                    g.DrawString(letter, letterFont, Brushes.DarkGray, 14, 10)
                 End Using
             End If
             ' Check if account has active shadow bans (for visual overlay)
@@ -154,13 +154,16 @@ Public Class MainForm
     End Function
 
     ''' <summary>
-    ''' Recreates one label per active ban. Layout is resumed in Finally, so the early Return for
-    ''' "no bans" still resumes it.
+    ''' Recreates one label per active ban; the old labels are disposed, which frees their window
+    ''' handles. Layout is resumed in Finally, so the early Return for "no bans" still resumes it.
     ''' </summary>
     Private Sub RefreshBanSummary()
         RefreshTrayTooltip()
         PanelBans.SuspendLayout()
         Try
+            For Each oldLabel In PanelBans.Controls.Cast(Of Control)().ToList()
+                oldLabel.Dispose()
+            Next
             PanelBans.Controls.Clear()
             Dim activeBans = TrackerData.ShadowBanRecords.Where(Function(r) r.IsActive).ToList()
             If activeBans.Count = 0 Then
@@ -1191,6 +1194,8 @@ Public Class MainForm
         Dim info As UpdateService.UpdateInfo = Nothing
 
         Await Task.Run(Sub() info = UpdateService.CheckForUpdate(channel, current))
+        ' Loaded again, since the user may have saved changes while the check ran.
+        data = Storage.Load()
         data.LastUpdateCheckUtc = DateTime.UtcNow
         Storage.Save(data)
         Me.TrackerData = data

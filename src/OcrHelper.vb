@@ -112,12 +112,10 @@ Public Class OcrHelper
         End If
         If engine Is Nothing Then Return String.Empty
 
-        Using ms As New System.IO.MemoryStream()
+        Using ms As New System.IO.MemoryStream(), raStream As New InMemoryRandomAccessStream(), writer As New DataWriter(raStream.GetOutputStreamAt(0))
             bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
             ms.Position = 0
 
-            Dim raStream As New InMemoryRandomAccessStream()
-            Dim writer As New DataWriter(raStream.GetOutputStreamAt(0))
             writer.WriteBytes(ms.ToArray())
             Await writer.StoreAsync()
             Await writer.FlushAsync()

@@ -81,6 +81,8 @@ Public Class ScreenCaptureForm
         MyBase.OnMouseUp(e)
         If _dragging Then
             _dragging = False
+            ' A drag past the form's edge is clipped to the snapshot, which Clone needs.
+            _selectionRect.Intersect(New Rectangle(Point.Empty, _screenBitmap.Size))
             ' A selection 5 px or less in either dimension is ignored and the overlay stays open
             ' for a new drag. A 6 x 6 selection is accepted.
             If _selectionRect.Width > 5 AndAlso _selectionRect.Height > 5 Then

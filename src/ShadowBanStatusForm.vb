@@ -71,13 +71,14 @@ Partial Public Class ShadowBanStatusForm
         Next
 
         ' Recent bans: last 20 completed/cleared within the past 2 days
-        Dim since = DateTime.Now.AddDays(-2)
+        ' Compared in UTC, as IsActive does, so local and UTC end dates are both placed right.
+        Dim since = DateTime.UtcNow.AddDays(-2)
         ' A record is kept if its end is at or after the cutoff, so the boundary itself counts.
         ' Opened at 10:00, a ban that ended at 09:59 two days earlier is left out. Newest are
         ' listed first, at most 20.
         Dim recentRecords = TrackerData.ShadowBanRecords.
-            Where(Function(r) Not r.IsActive AndAlso Not (r.EndDate < since)).
-            OrderByDescending(Function(r) r.EndDate).
+            Where(Function(r) Not r.IsActive AndAlso Not (r.EndDate.ToUniversalTime() < since)).
+            OrderByDescending(Function(r) r.EndDate.ToUniversalTime()).
             Take(20).
             ToList()
 

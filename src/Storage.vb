@@ -75,8 +75,9 @@ Public Module Storage
     End Function
 
     ''' <summary>
-    ''' A missing file, unreadable or invalid JSON, or a literal "null" all yield an empty
-    ''' TrackerData, so the next Save replaces whatever was there.
+    ''' A missing file, invalid JSON, or a literal "null" all yield an empty TrackerData, so the
+    ''' next Save replaces whatever was there. A file that can't be read (locked by another
+    ''' process, say) throws, so its data is never taken for an empty set and saved over.
     ''' </summary>
     Public Function Load() As TrackerData
         Dim dataPath = GetDataPath()
@@ -88,7 +89,7 @@ Public Module Storage
             Dim json = File.ReadAllText(dataPath)
             Dim data = JsonSerializer.Deserialize(Of TrackerData)(json, JsonOptions)
             Return If(data, New TrackerData())
-        Catch
+        Catch ex As JsonException
             Return New TrackerData()
         End Try
     End Function
@@ -116,12 +117,12 @@ Public Module Storage
             Return False
         End If
 
-        ' Trim ignores trailing whitespace or a newline in the file. The comparison is ordinal, so
-        ' the stored text must be the same uppercase hex that HashPassword produces.
+        ' Trim ignores trailing whitespace or a newline in the file.
         Dim storedHash As String = File.ReadAllText(LoginFilePath).Trim()
-        Dim inputHash As String = HashPassword(password)
-
-        Return String.Equals(storedHash, inputHash, StringComparison.Ordinal)
+        Dim matches As Boolean = MatchesStoredHash(storedHash, password)
+        ' A file written before salting is rewritten salted once the password is known.
+        If matches AndAlso Not storedHash.StartsWith(HashPrefix, StringComparison.Ordinal) Then SetPassword(password)
+        Return matches
     End Function
 
     ' Recovery key
@@ -157,13 +158,36 @@ Public Module Storage
     Public Function VerifyRecoveryKey(recoveryKey As String) As Boolean
         If Not HasRecoveryKey() Then Return False
         Dim storedHash As String = File.ReadAllText(RecoveryFilePath).Trim()
-        Dim inputHash As String = HashPassword(recoveryKey.Replace("-", "").ToUpperInvariant())
-        Return String.Equals(storedHash, inputHash, StringComparison.Ordinal)
+        Return MatchesStoredHash(storedHash, recoveryKey.Replace("-", "").ToUpperInvariant())
     End Function
 
+    Private Const HashPrefix As String = "PBKDF2-SHA256$"
+    Private Const HashIterations As Integer = 100000
+
     Private Function HashPassword(password As String) As String
-        ' SHA-256 of the UTF-8 bytes, as 64 uppercase hex characters.
-        Return CryptoHash.Sha256Hex(password).ToUpperInvariant()
+        ' PBKDF2 (HMAC-SHA256) with a random 16-byte salt, stored as
+        ' "PBKDF2-SHA256$<iterations>$<salt>$<hash>" with the salt and the 32-byte hash in Base64.
+        Dim salt(15) As Byte
+        RandomNumberGenerator.Create().GetBytes(salt)
+        Return HashPassword(password, salt, HashIterations)
+    End Function
+
+    Private Function HashPassword(password As String, salt As Byte(), iterations As Integer) As String
+        Using kdf As New Rfc2898DeriveBytes(password, salt, iterations, HashAlgorithmName.SHA256)
+            Return HashPrefix & iterations & "$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(kdf.GetBytes(32))
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Hashes the input with the stored salt and iterations and compares ordinally. A file written
+    ''' before salting holds the unsalted SHA-256 of the UTF-8 bytes as 64 uppercase hex characters.
+    ''' </summary>
+    Private Function MatchesStoredHash(storedHash As String, input As String) As Boolean
+        Dim parts As String() = storedHash.Split("$"c)
+        If storedHash.StartsWith(HashPrefix, StringComparison.Ordinal) AndAlso parts.Length = 4 Then
+            Return String.Equals(storedHash, HashPassword(input, Convert.FromBase64String(parts(2)), Integer.Parse(parts(1))), StringComparison.Ordinal)
+        End If
+        Return String.Equals(storedHash, CryptoHash.Sha256Hex(input).ToUpperInvariant(), StringComparison.Ordinal)
     End Function
 
 End Module

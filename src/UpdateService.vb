@@ -8,8 +8,8 @@ Public Module UpdateService
     Private Const ApiBaseUrl As String = "https://sbt-licensing-api.example"
 
     ''' <summary>
-    ''' One shared client for every request. The 15-second timeout covers the whole installer
-    ''' download as well as the version check.
+    ''' One shared client for every request. The 15-second timeout covers the version check and the
+    ''' installer download up to its response headers; the installer's body is read without it.
     ''' </summary>
     Private ReadOnly Http As New HttpClient With {
         .Timeout = TimeSpan.FromSeconds(15)
@@ -77,7 +77,11 @@ Public Module UpdateService
         Dim fileName = $"ShadowBanTracker-{updateInfo.Version.Replace("."c, "_"c)}.exe"
         Dim filePath = Path.Combine(tempDir, fileName)
 
-        Dim bytes = Http.GetByteArrayAsync(updateInfo.InstallerUrl).GetAwaiter().GetResult()
+        Dim bytes As Byte()
+        Using response = Http.GetAsync(updateInfo.InstallerUrl, HttpCompletionOption.ResponseHeadersRead).GetAwaiter().GetResult()
+            response.EnsureSuccessStatusCode()
+            bytes = response.Content.ReadAsByteArrayAsync().GetAwaiter().GetResult()
+        End Using
         File.WriteAllBytes(filePath, bytes)
 
         Dim actual = CryptoHash.Sha256HexFromFile(filePath)

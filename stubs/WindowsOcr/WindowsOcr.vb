@@ -18,7 +18,12 @@ End Namespace
 Namespace Windows.Storage.Streams
     ''' <summary>An in-memory stream that a DataWriter fills and a BitmapDecoder reads.</summary>
     Public Class InMemoryRandomAccessStream
+        Implements IDisposable
         Friend ReadOnly Buffer As New MemoryStream()
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Buffer.Dispose()
+        End Sub
 
         Public Function GetOutputStreamAt(position As ULong) As InMemoryRandomAccessStream
             Buffer.Position = CLng(position)
@@ -32,8 +37,13 @@ Namespace Windows.Storage.Streams
 
     ''' <summary>Collects bytes and writes them to its stream on StoreAsync.</summary>
     Public Class DataWriter
+        Implements IDisposable
         Private ReadOnly _target As InMemoryRandomAccessStream
         Private ReadOnly _pending As New MemoryStream()
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _pending.Dispose()
+        End Sub
 
         Public Sub New(outputStream As InMemoryRandomAccessStream)
             _target = outputStream

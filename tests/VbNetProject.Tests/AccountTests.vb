@@ -56,7 +56,9 @@ Public Class AccountTests
 
             ' The ban ends a few seconds after it was drawn; the 60-second refresh redraws everything.
             Threading.Thread.Sleep(3500)
+            Dim drawn = Ui.All(Of Label)(panel)
             Ui.Invoke(main, "OnTrayTimerTick", main, EventArgs.Empty)
+            Assert.That(drawn.All(Function(l) l.IsDisposed), [Is].True, "labels replaced on refresh are freed")
             Assert.That(list.Items(1).ToolTipText, [Is].EqualTo("Status: Clean"))
             Assert.That(Ui.All(Of Label)(panel).Single().Text, Does.StartWith("- Banned (Steam)  |  BO6  |"))
             Assert.That(tray.Text, Does.StartWith("Active Shadow Bans:" & vbCrLf & "Banned (Steam) BO6 4d 23h left"))

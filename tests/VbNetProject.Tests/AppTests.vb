@@ -28,6 +28,15 @@ Public Class AppTests
     End Sub
 
     <Test>
+    Public Sub DataFileThatCannotBeReadIsNotTakenForEmptyData()
+        Storage.Save(New TrackerData With {.ThemeName = "Dark"})
+        Using locked As New IO.FileStream(IO.Path.Combine(Storage.GetAppDataFolder(), "tracker-data.json"), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            Assert.That(Sub() Storage.Load(), Throws.InstanceOf(Of IO.IOException))
+        End Using
+        Assert.That(Storage.Load().ThemeName, [Is].EqualTo("Dark"))
+    End Sub
+
+    <Test>
     Public Sub ChangePasswordRefusesWrongCurrentEmptyAndMismatchThenChanges()
         Storage.SetPassword("old")
         Dim submit = Sub(f As Form, current As String, newPass As String, confirm As String)

@@ -7,9 +7,22 @@ Public Class GrabLevelTests
     Inherits UiTest
 
     <Test>
-    Public Sub DragOverDrawnLevelReadsItAndAcceptFillsTheLevelBox()
+    Public Sub DragOverDrawnLevelReadsItAndAcceptFillsTheLevelBoxAndPastTheEdgeIsClipped()
+        DragPastTheScreenEdge()
         StartWindowManager()
         GrabFromScreen()
+    End Sub
+
+    ''' <summary>A drag that goes on past the screen's edge, as onto a second monitor, captures up to the edge.</summary>
+    Private Shared Sub DragPastTheScreenEdge()
+        Using overlay As New ScreenCaptureForm()
+            Dim screenSize = Screen.PrimaryScreen.Bounds.Size
+            Dim at = Function(x As Integer, y As Integer) New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
+            Ui.Invoke(overlay, "OnMouseDown", at(screenSize.Width - 80, screenSize.Height - 50))
+            Ui.Invoke(overlay, "OnMouseMove", at(screenSize.Width + 200, screenSize.Height + 100))
+            Ui.Invoke(overlay, "OnMouseUp", at(screenSize.Width + 200, screenSize.Height + 100))
+            Assert.That(overlay.CapturedImage.Size, [Is].EqualTo(New Size(80, 50)))
+        End Using
     End Sub
 
     Private Shared Sub GrabFromScreen()

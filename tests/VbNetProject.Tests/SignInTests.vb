@@ -1,8 +1,21 @@
+Imports System.IO
+
 ''' <summary>Jobs 2 to 4: first-run password, login, and reset through the recovery key.</summary>
 Public Class SignInTests
     Inherits UiTest
 
     Private Const LoginTitle As String = "Shadow Ban Tracker – Login"
+
+    ''' <summary>The unsalted SHA-256 that login.dat held before salting, as uppercase hex.</summary>
+    Private Shared Function UnsaltedHash(password As String) As String
+        Return CryptoHash.Sha256Hex(password).ToUpperInvariant()
+    End Function
+
+    Private Shared ReadOnly Property LoginFile As String
+        Get
+            Return Path.Combine(Storage.GetAppDataFolder(), "login.dat")
+        End Get
+    End Property
 
     Private Shared Sub TypeAndSubmit(f As Form, password As String, Optional confirm As String = Nothing)
         Ui.Field(Of TextBox)(f, "TextPassword").Text = password
@@ -36,12 +49,14 @@ Public Class SignInTests
         Assert.That(key, Does.Match("^[A-HJ-NP-Z2-9]{4}(-[A-HJ-NP-Z2-9]{4}){3}$"))
         Assert.That(Clipboard.GetText(), [Is].EqualTo(key))
         Assert.That(Storage.VerifyPassword("secret1"), [Is].True)
+        Assert.That(File.ReadAllText(LoginFile), Does.Not.Contain(UnsaltedHash("secret1")), "salted")
         Assert.That(Storage.VerifyRecoveryKey(key), [Is].True)
     End Sub
 
     <Test>
     Public Sub LoginRefusesWrongPasswordThenAcceptsStoredOneAndShowHideToggles()
-        Storage.SetPassword("right horse")
+        ' Stored as a version before salting wrote it: it still signs in, and is then salted.
+        File.WriteAllText(LoginFile, UnsaltedHash("right horse"))
         Ui.OnWindow(LoginTitle, Sub(f)
                                     Dim show = Ui.Field(Of Button)(f, "BtnShowPass")
                                     show.PerformClick()
@@ -56,6 +71,8 @@ Public Class SignInTests
         Using login As New LoginForm()
             Assert.That(login.ShowDialog(), [Is].EqualTo(DialogResult.OK))
         End Using
+        Assert.That(File.ReadAllText(LoginFile), Does.Not.Contain(UnsaltedHash("right horse")))
+        Assert.That(Storage.VerifyPassword("right horse"), [Is].True)
     End Sub
 
     <Test>

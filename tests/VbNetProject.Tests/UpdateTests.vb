@@ -64,11 +64,17 @@ Public Class UpdateTests
     End Sub
 
     <Test>
-    Public Sub SameVersionIsAlreadyTheLatest()
+    Public Sub SameVersionIsAlreadyTheLatestAndAThemeChosenMeanwhileIsKept()
         StandIn.SetRelease(UpdateService.GetCurrentVersion(), {1})
         Dim update = UpdateService.CheckForUpdate("stable", UpdateService.GetCurrentVersion())
         Assert.That(update.UpdateAvailable, [Is].False)
         Ui.Click("Updates", "OK")
-        CheckFromMenu("Settings")
+        Using main = OpenMain(New TrackerData())
+            Ui.MenuItem(main, "Check for updates...").PerformClick()
+            ' Saved while the check awaits its answer, which only the message loop can hand on.
+            Ui.MenuItem(main, "Dark").PerformClick()
+            Assert.That(Ui.WaitUntil(Function() Ui.Pending = 0), [Is].True)
+        End Using
+        Assert.That(Storage.Load().ThemeName, [Is].EqualTo("Dark"))
     End Sub
 End Class
