@@ -305,7 +305,7 @@ Public Class MainForm
             msg += "Recorded on: " & String.Join(", ", recorded) & vbCrLf
             ' The end shown here is computed as start plus five days. It is not read from the new
             ' records.
-            msg += "Start: " & now.ToString("dd/MM HH:mm") & "  |  Expected end: " & now.AddDays(5).ToString("dd/MM HH:mm") & vbCrLf
+            msg += "Start: " & now.ToString("dd/MM HH:mm") & "  |  Expected end: " & now.AddDays(Storage.ShadowBanDays).ToString("dd/MM HH:mm") & vbCrLf
         End If
         If alreadyActive.Count > 0 Then
             msg += vbCrLf & "Already had active ban on: " & String.Join(", ", alreadyActive)

@@ -138,7 +138,7 @@ Public Class RecordShadowBanForm
         Storage.Save(TrackerData)
 
         MessageBox.Show("Shadow ban recorded on " & ShadowBanRecord.GameDisplayName(game) &
-                        ". Expected end: " & rec.EndDate.ToString("dd/MM HH:mm") & " (" & CStr(5) & " days).",
+                        ". Expected end: " & rec.EndDate.ToString("dd/MM HH:mm") & " (" & Storage.ShadowBanDays & " days).",
                         "Saved", MessageBoxButtons.OK, MessageBoxIcon.Information)
         DialogResult = DialogResult.OK
         Close()

@@ -21,7 +21,7 @@ Public Class ShadowBanRecord
         Me.Game = game
         Me.StartDate = startDateTime
         ' Automatically calculate 5-day shadow ban end date
-        Me.EndDate = startDateTime.AddDays(5)
+        Me.EndDate = startDateTime.AddDays(Storage.ShadowBanDays)
         Me.Notes = notes
     End Sub
 
