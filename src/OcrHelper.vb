@@ -46,10 +46,10 @@ Public Class OcrHelper
     Public Shared Function ApplyThreshold(src As Bitmap, thresh As Integer, invert As Boolean) As Bitmap
         Dim w = src.Width, h = src.Height
         Dim dst As New Bitmap(w, h, PixelFormat.Format32bppArgb)
-        Dim sD = src.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
-        Dim dD = dst.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
+        Dim srcData = src.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
+        Dim dstData = dst.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
         Dim len = w * h * 4, raw(len - 1) As Byte, out(len - 1) As Byte
-        Marshal.Copy(sD.Scan0, raw, 0, len)
+        Marshal.Copy(srcData.Scan0, raw, 0, len)
         For i = 0 To len - 1 Step 4
             ' Only the blue byte is read, which assumes a gray input where all channels are
             ' equal. The comparisons are strict, so a value equal to `thresh` becomes black in
@@ -57,18 +57,18 @@ Public Class OcrHelper
             Dim g As Byte = If(invert, (If(raw(i) < thresh, 255, 0)), (If(raw(i) > thresh, 255, 0)))
             out(i) = g : out(i + 1) = g : out(i + 2) = g : out(i + 3) = 255
         Next
-        Marshal.Copy(out, 0, dD.Scan0, len)
-        src.UnlockBits(sD) : dst.UnlockBits(dD)
+        Marshal.Copy(out, 0, dstData.Scan0, len)
+        src.UnlockBits(srcData) : dst.UnlockBits(dstData)
         Return dst
     End Function
 
     Public Shared Function HighContrast(src As Bitmap) As Bitmap
         Dim w = src.Width, h = src.Height
         Dim dst As New Bitmap(w, h, PixelFormat.Format32bppArgb)
-        Dim sD = src.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
-        Dim dD = dst.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
+        Dim srcData = src.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
+        Dim dstData = dst.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
         Dim len = w * h * 4, raw(len - 1) As Byte, out(len - 1) As Byte
-        Marshal.Copy(sD.Scan0, raw, 0, len)
+        Marshal.Copy(srcData.Scan0, raw, 0, len)
         For i = 0 To len - 1 Step 4
             For c = 0 To 2
                 Dim v = CInt(raw(i + c))
@@ -80,8 +80,8 @@ Public Class OcrHelper
             Next
             out(i + 3) = 255
         Next
-        Marshal.Copy(out, 0, dD.Scan0, len)
-        src.UnlockBits(sD) : dst.UnlockBits(dD)
+        Marshal.Copy(out, 0, dstData.Scan0, len)
+        src.UnlockBits(srcData) : dst.UnlockBits(dstData)
         Return dst
     End Function
 
@@ -133,11 +133,11 @@ Public Class OcrHelper
     ' Try OCR + extract on given bitmap variant
     Private Shared Async Function TryOcrVariant(bmp As Bitmap) As Task(Of String)
         Try
-            Dim b = Await RecognizeTextFromBitmap(bmp)
+            Dim ocrText = Await RecognizeTextFromBitmap(bmp)
             ' Returns the whole OCR text, not the extracted digits. Nothing means the pipeline
             ' should try the next variant.
-            If String.IsNullOrEmpty(ExtractLevel(b)) Then Return Nothing
-            Return b
+            If String.IsNullOrEmpty(ExtractLevel(ocrText)) Then Return Nothing
+            Return ocrText
         Catch ex As Exception
         End Try
         Return Nothing
@@ -181,7 +181,6 @@ Public Class OcrHelper
         End Try
 
         ' 6) Fallback on original bitmap
-        Dim rOrig = Await RecognizeTextFromBitmap(src)
-        Return rOrig
+        Return Await RecognizeTextFromBitmap(src)
     End Function
 End Class
