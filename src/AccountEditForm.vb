@@ -636,12 +636,12 @@ Partial Public Class AccountEditForm
         If Me.EditingAccount Is Nothing Then
             ' The constructor does not take the password, so it is assigned afterward. Passwords
             ' are stored untrimmed.
-            savedAccount = New Account(CType(Me.ComboPlatform.SelectedIndex, Platform), accountName, finalDisplayName, Me.TextNotes.Text?.Trim())
+            savedAccount = New Account(selectedPlatform, accountName, finalDisplayName, Me.TextNotes.Text?.Trim())
             savedAccount.PlatformPassword = Me.TextPlatformPassword.Text
             Me.TrackerData.Accounts.Add(savedAccount)
         Else
             savedAccount = Me.EditingAccount
-            savedAccount.Platform = CType(Me.ComboPlatform.SelectedIndex, Platform)
+            savedAccount.Platform = selectedPlatform
             savedAccount.AccountName = accountName
             savedAccount.PlatformPassword = Me.TextPlatformPassword.Text
             savedAccount.DisplayName = finalDisplayName

@@ -124,10 +124,7 @@ Public Class LoginForm
         Dim cleanMarkIcon = LoadIconFromPng("sb-mark-clean.png", 32)
         If cleanMarkIcon IsNot Nothing Then Return cleanMarkIcon
 
-        Dim iconFromPng = LoadIconFromPng("tray-icon-blue.png", 32)
-        If iconFromPng IsNot Nothing Then Return iconFromPng
-
-        Return Nothing
+        Return LoadIconFromPng("tray-icon-blue.png", 32)
     End Function
 
     Private Shared Function LoadIconFromPng(fileName As String, size As Integer) As Icon

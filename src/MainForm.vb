@@ -276,20 +276,17 @@ Public Class MainForm
         Dim now = DateTime.Now
 
         For Each g In gamesToRecord
-            ' Local copies are captured by the lambda below.
-            Dim gAccount = accountId
-            Dim gGame = g
             ' A game that already has an active ban for this account is not recorded again. It is
             ' listed separately in the message.
-            Dim existing = TrackerData.ShadowBanRecords.FirstOrDefault(Function(r) r.AccountId = gAccount AndAlso r.Game = gGame AndAlso r.IsActive)
+            Dim existing = TrackerData.ShadowBanRecords.FirstOrDefault(Function(r) r.AccountId = accountId AndAlso r.Game = g AndAlso r.IsActive)
             If existing IsNot Nothing Then
-                alreadyActive.Add(ShadowBanRecord.GameDisplayName(gGame))
+                alreadyActive.Add(ShadowBanRecord.GameDisplayName(g))
                 Continue For
             End If
 
-            Dim newRecord As New ShadowBanRecord(accountId, gGame, now, "Auto-detected from Activision ban appeal page")
+            Dim newRecord As New ShadowBanRecord(accountId, g, now, "Auto-detected from Activision ban appeal page")
             TrackerData.ShadowBanRecords.Add(newRecord)
-            recorded.Add(ShadowBanRecord.GameDisplayName(gGame))
+            recorded.Add(ShadowBanRecord.GameDisplayName(g))
         Next
 
         ' Saves and refreshes only when at least one new record was added.
@@ -629,9 +626,7 @@ Public Class MainForm
         End Try
         Dim markIcon = LoadTrayIconFromPng("sb-mark-clean.png", 32)
         If markIcon IsNot Nothing Then Return markIcon
-        Dim trayBlue = LoadTrayIconFromPng("tray-icon-blue.png", 32)
-        If trayBlue IsNot Nothing Then Return trayBlue
-        Return Nothing
+        Return LoadTrayIconFromPng("tray-icon-blue.png", 32)
     End Function
 
     ''' <summary>
@@ -741,7 +736,7 @@ Public Class MainForm
         popup.Location = New Point(screenArea.Right - popup.Width - 16, screenArea.Bottom - popup.Height - 16)
 
         Dim closeTimer As New Timer With {.Interval = 2500}
-        AddHandler closeTimer.Tick, Sub(a0, a1)
+        AddHandler closeTimer.Tick, Sub(sender, e)
                                         ' The timer is stopped before anything is disposed, so no
                                         ' second tick can touch the popup.
                                         closeTimer.Stop()
@@ -760,7 +755,7 @@ Public Class MainForm
     Private Function ShowThemedConfirmExit() As DialogResult
         Dim isDark As Boolean = UiTheme.CurrentTheme = UiTheme.AppTheme.Dark
         Dim popupBack = If(isDark, Color.FromArgb(14, 22, 36), Color.FromArgb(246, 248, 252))
-        Dim container = If(isDark, Color.FromArgb(23, 35, 56), Color.White)
+        Dim cardBack = If(isDark, Color.FromArgb(23, 35, 56), Color.White)
         Dim borderColor = If(isDark, Color.FromArgb(42, 62, 99), Color.FromArgb(216, 221, 230))
         Dim titleColor = If(isDark, Color.FromArgb(242, 246, 255), Color.FromArgb(30, 34, 42))
         Dim textColor = If(isDark, Color.FromArgb(175, 194, 232), Color.FromArgb(96, 104, 120))
@@ -776,7 +771,7 @@ Public Class MainForm
             Dim cardPanel As New ModernPanel With {
                 .Location = New Point(10, 10),
                 .Size = New Size(364, 105),
-                .BackColor = container,
+                .BackColor = cardBack,
                 .BorderColor = borderColor
             }
             Dim msg As New Label With {

@@ -1,7 +1,6 @@
 Imports System.Text.Json
 Imports System.IO
 Imports System.Security.Cryptography
-Imports System.Text
 
 ''' <summary>
 ''' Handles reading and writing tracker data and avatars in a per-user AppData folder.
@@ -135,11 +134,11 @@ Public Module Storage
         Dim randomBytes(15) As Byte
         RandomNumberGenerator.Create().GetBytes(randomBytes)
         For block As Integer = 0 To 3
-            Dim sb(3) As Char
+            Dim symbols(3) As Char
             For c As Integer = 0 To 3
-                sb(c) = chars(randomBytes(block * 4 + c) Mod chars.Length)
+                symbols(c) = chars(randomBytes(block * 4 + c) Mod chars.Length)
             Next
-            result(block) = New String(sb)
+            result(block) = New String(symbols)
         Next
         Return String.Join("-", result)
     End Function
